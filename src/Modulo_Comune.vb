@@ -113,7 +113,7 @@ Module Modulo_Comune
 
             For Each currentFile As String In filesin
                 'Ricavo il nome del file:
-                nomefile = Mid(currentFile, InStrRev(currentFile, "\") + 1)
+                nomefile = Mid(currentFile, InStrRev(currentFile, IO.Path.DirectorySeparatorChar) + 1)
                 'Verifico se il file é tra le "tabelle registri":
                 If UCase(nomefile).StartsWith("MAP_TABLE_") And UCase(currentFile).Contains(".TXT") Then
                     'Deteziono le tabelle registri:

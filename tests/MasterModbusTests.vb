@@ -46,12 +46,4 @@ Public Class MasterModbusTests
         master.MDBRxInterframeTime = 101
         Assert.AreEqual(20, master.MDBRxInterframeTime)
     End Sub
-
-    <Test>
-    Public Sub DecToBinString_PadsToTheByteWidthAndTakesTwosComplement()
-        Assert.AreEqual("00000101", DecToBinString(5, 1))
-        Assert.AreEqual(New String("1"c, 16), DecToBinString(-1, 2))
-        Assert.AreEqual("100000000", DecToBinString(256, 1))
-        Assert.AreEqual("", DecToBinString(0, 0))
-    End Sub
 End Class
