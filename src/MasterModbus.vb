@@ -111,7 +111,7 @@ Public Class MasterModbus
             End If
 
             ' Generazione del comando CRC o LRC e conversione in ASCII
-            If _IntASCIIMode Then
+            If _ASCIIMode Then
                 _IntMatriceComando = Me.To_MDBTx_ASCII(_IntMatriceComando)
             Else
                 _IntMatriceComando = Me.To_MDBTx_RTU(_IntMatriceComando)
@@ -153,6 +153,9 @@ Public Class MasterModbus
                 My.Application.DoEvents()
                 ' A port closed from elsewhere ends the wait with the "Timeout" error.
                 If Not IsOpen Then GoTo FineProcesso
+                ' Mono never raises DataReceived, so more buffered bytes than at the last look count as
+                ' an arrival here, through the handler that the event calls on Windows.
+                If BytesToRead > NumRecByte Then NumRecByte = BytesToRead : ME_DataReceived(Me, Nothing)
                 ' app_flag makes sure the StartRX event and the interval setup happen once per
                 ' exchange.
                 If F_AvvenutaRX And app_flag = False Then
@@ -525,7 +528,7 @@ ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles Me.DataReceived
             Return matrice_Rx
         End If
 
-        ReDim matrice_Rx(0 To (((intCTR - indice) / 2) - 1))
+        ReDim matrice_Rx(0 To (((intCTR - indice) \ 2) - 1))
         corsa1 = ""
         stringLRC = ""
         contLRC = 0
