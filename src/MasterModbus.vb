@@ -188,7 +188,7 @@ Public Class MasterModbus
                     ' Raw frame as received: binary in RTU, hex chars in ASCII.
                     _MatriceRx = _IntMatriceRisposta
 
-                    If _ASCIIMode Then
+                    If _IntASCIIMode Then
                         _IntMatriceRisposta = Me.To_MDBRx_ASCII_Bin(_IntMatriceRisposta)
                         If _IntErrorType <> "" Then GoTo FineProcesso
                     Else

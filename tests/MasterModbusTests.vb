@@ -82,6 +82,15 @@ Public Class MasterModbusTests
     End Sub
 
     <Test>
+    Public Sub MDBSend_KeepsTheModeItStartedWith()
+        Dim master As MasterModbus = Connect(StandInDevice.PortName, True)
+        AddHandler master.MDB_StopTX, Sub() master.MDBASCIIMode = False
+        master.MDBCommand = New Byte() {1, 3, 0, 0, 0, 1}
+        master.MDBSend()
+        Assert.AreEqual("", master.MDBErrorType)
+    End Sub
+
+    <Test>
     Public Sub MDBSend_ReportsAnExceptionReplyAndANodeThatDoesNotAnswer()
         Dim master As MasterModbus = Connect(StandInDevice.PortName, False)
         master.MDBCommand = New Byte() {1, &H2B, 0, 0, 0, 0}
