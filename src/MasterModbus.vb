@@ -111,7 +111,7 @@ Public Class MasterModbus
             End If
 
             ' Generazione del comando CRC o LRC e conversione in ASCII
-            If _ASCIIMode Then
+            If _IntASCIIMode Then
                 _IntMatriceComando = Me.To_MDBTx_ASCII(_IntMatriceComando)
             Else
                 _IntMatriceComando = Me.To_MDBTx_RTU(_IntMatriceComando)

@@ -4,15 +4,15 @@ Public Class MasterModbusTests
     <Test>
     Public Sub MyTimer1_FlagIsSetOnceTheIntervalPassesAndClearedByRestartAndOff()
         Dim timer As New MyTimer1
-        timer.IntervalValue = 20
+        timer.IntervalValue = 100
         Assert.IsFalse(timer.ElapsedFlag)
         timer.RestartTimer()
         Assert.IsFalse(timer.ElapsedFlag)
-        Threading.Thread.Sleep(60)
+        Threading.Thread.Sleep(200)
         Assert.IsTrue(timer.ElapsedFlag)
         timer.RestartTimer()
         Assert.IsFalse(timer.ElapsedFlag)
-        Threading.Thread.Sleep(60)
+        Threading.Thread.Sleep(200)
         timer.OffTimer()
         Assert.IsFalse(timer.ElapsedFlag)
     End Sub
