@@ -141,6 +141,7 @@ Public Class MasterModbus
             ' Ricezione dati su porta seriale
             F_AvvenutaRX = False
             _IntMatriceRisposta = Nothing
+            _MatriceRx = Nothing
             tm.OffTimer()
 
             Now0 = Now()
@@ -226,7 +227,8 @@ FineProcesso:
                 _ErrorFlag = False
                 RaiseEvent MDBEnd()
             Else
-                ' No register array is exposed after a failed exchange.
+                ' No reply or register array is exposed after a failed exchange.
+                _MatriceRisposta = Nothing
                 _MatriceRegistri = Nothing
                 _ErrorFlag = True
                 _ErrorType = _IntErrorType
@@ -239,6 +241,8 @@ FineProcesso:
             _IntErrorType = ex.Message
             _ErrorFlag = True
             _ErrorType = ex.Message
+            _MatriceRisposta = Nothing
+            _MatriceRegistri = Nothing
             RaiseEvent MDBError(_IntErrorType)
             Try
                 If IsOpen Then Close()

@@ -352,16 +352,14 @@ Module Modulo_Comune
                             If .Registri(ncontatore).Permesso = "RO" Then controllodati_file = True
                             If .Registri(ncontatore).Permesso = "RW" Then controllodati_file = True
                             If .Registri(ncontatore).Permesso = "WO" Then controllodati_file = True
-                            ' An unknown permission key only shows the message. The build goes on
-                            ' and the register keeps the unknown key.
                             If controllodati_file = False Then
                                 MsgBox("FILE ERROR: line " & ii & ", invalid register permission key in field 2 [must be RO or RW or WO].", MsgBoxStyle.Critical)
+                                Exit Function
                             End If
                             'Controllo la tipologia dei numeri (SE DECIMALI O NO):
-                            'Se la rappresentazione dei decimali del numero é null faccio un messsagebox e esco:
+                            'Se la rappresentazione dei decimali del numero é null faccio un messsagebox di avviso (Decimali é giá N):
                             If String.IsNullOrEmpty(segmento(8)) Then
                                 MsgBox("WARNING: Implicit NO decimal of data rappresentation [N] in line " & ii & " because field 8 is empty.", MsgBoxStyle.Exclamation)
-                                Exit Function
                             End If
                             controllodati_file = False
                             'Se la parola chiave non è bianca e non viene riconosciuata viene generato un messagebox:

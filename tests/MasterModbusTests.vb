@@ -93,12 +93,20 @@ Public Class MasterModbusTests
     <Test>
     Public Sub MDBSend_ReportsAnExceptionReplyAndANodeThatDoesNotAnswer()
         Dim master As MasterModbus = Connect(StandInDevice.PortName, False)
+        ' Each failure follows a good read, whose reply must not be read after it.
+        master.MDBCommand = New Byte() {1, 3, 0, 0, 0, 1}
+        master.MDBSend()
         master.MDBCommand = New Byte() {1, &H2B, 0, 0, 0, 0}
         master.MDBSend()
         Assert.AreEqual("MDB Receive (RTU Mode): Modbus error 0xAB, Exception Code 0x1", master.MDBErrorType)
+        Assert.IsNull(master.MDBReceived)
+        master.MDBCommand = New Byte() {1, 3, 0, 0, 0, 1}
+        master.MDBSend()
         master.MDBCommand = New Byte() {7, 3, 0, 0, 0, 1}
         master.MDBSend()
         Assert.AreEqual("Timeout", master.MDBErrorType)
+        Assert.IsNull(master.MDBReceived)
+        Assert.IsNull(master.MDBRawReceived)
     End Sub
 
     <TestCase(False, "01 03 02 00 07 00 00", "MDB Receive (RTU Mode): Wrong CRC")>

@@ -56,6 +56,14 @@ Public Class ModuloComuneTests
     End Sub
 
     <Test>
+    Public Sub Prepara_Registri_WarnsOfAnEmptyDecimalsFieldAndTakesN()
+        WriteMap("MAP_TABLE_1.txt", Header, "1,4,BB,Level,LV1,DEC,,RO,")
+        Assert.IsTrue(Load())
+        Assert.AreEqual(1, boxesShown)
+        Assert.AreEqual("N", TabellaRegistri(0).Registri(0).Decimali)
+    End Sub
+
+    <Test>
     Public Sub Prepara_Registri_RefusesMapsOfAnotherProduct()
         WriteMap("MAP_TABLE_1.txt", Header, Register)
         WriteMap("MAP_TABLE_2.txt", Header.Replace("1234", "9999"), Register)
