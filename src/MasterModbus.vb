@@ -1,7 +1,5 @@
 Imports System.IO.Ports
-Imports System.Object
 Imports System.ComponentModel
-Imports System.Threading
 
 
 Public Class MasterModbus
@@ -10,7 +8,7 @@ Public Class MasterModbus
 
 #Region "Properties"
     Private _IntASCIIMode As Boolean = False
-    Private F_AvvenutaRX As Object = False
+    Private F_AvvenutaRX As Boolean = False
     Private _IntErrorFlag As Boolean = False
     Private _IntErrorType As String = ""
     Private _IntMatriceComando As Byte()
@@ -77,9 +75,6 @@ Public Class MasterModbus
         Dim Registro As Byte
         Dim Valore As Integer
         Dim NumRecByte As Integer
-        Dim Length As Integer
-        Dim indice As Integer
-        Dim Now0 As DateTime
         Dim app_flag As Boolean
 
         ' Settings are copied into the _Int fields so that changing a property during the exchange
@@ -144,8 +139,7 @@ Public Class MasterModbus
             _MatriceRx = Nothing
             tm.OffTimer()
 
-            Now0 = Now()
-            Dim endTime As DateTime = Now0.AddMilliseconds(_IntMDBRxTimeout)
+            Dim endTime As DateTime = Now().AddMilliseconds(_IntMDBRxTimeout)
             app_flag = False
 
             ' Aspetta che la ricezione termini o sia passato il timeout
@@ -176,14 +170,12 @@ Public Class MasterModbus
                 ' Only bytes already buffered are read. The port is closed afterwards, so later
                 ' bytes are not part of this reply.
                 NumRecByte = BytesToRead
-                indice = 0
                 ' With zero buffered bytes the error remains "Timeout".
                 If NumRecByte > 0 Then
                     ' Lettura dei byte ricevuti
                     ReDim _IntMatriceRisposta(0 To NumRecByte - 1)
                     For k = 0 To NumRecByte - 1
                         _IntMatriceRisposta(k) = CByte(ReadByte())
-                        indice += 1
                     Next
 
                     ' Raw frame as received: binary in RTU, hex chars in ASCII.
@@ -433,7 +425,6 @@ ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles Me.DataReceived
     ''' </summary>
     Private Function To_MDBTx_RTU(ByVal matrice As Array) As Array
         Dim Polinomio As Integer
-        Dim Contatore As Integer
         Dim BufferByte As Byte
         Dim Extract As Byte
         Dim matrice_ric(matrice.Length - 1 + 2) As Byte
@@ -484,7 +475,7 @@ ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles Me.DataReceived
         If Len(signedLRC) = 1 Then signedLRC = "0" & signedLRC
         ' Hex of a negative Integer gives eight digits; only the last two form the LRC.
         signedLRC = Right(signedLRC, 2)
-        stringa = stringa & signedLRC & Chr(13) & Chr(10)
+        stringa = stringa & signedLRC & vbCrLf
 
         ReDim matrice_ric(0 To Len(stringa) - 1)
         For indice = 0 To Len(stringa) - 1
@@ -585,7 +576,6 @@ ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles Me.DataReceived
     ''' </summary>
     Private Function To_MDBRx_RTU_Bin(ByVal matrice_ric As Array) As Array
         Dim Polinomio As Integer
-        Dim Contatore As Integer
         Dim BufferByte As Byte
         Dim byte_LSB As Byte
         Dim byte_MSB As Byte
@@ -633,7 +623,7 @@ ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles Me.DataReceived
         byte_LSB = CByte(Polinomio Mod 256)
         byte_MSB = CByte(Int(Polinomio / 256))
 
-        If matrice_ric(fine_dati_stringa + 1) = Polinomio Mod 256 And matrice_ric(fine_dati_stringa + 2) = Int(Polinomio / 256) Then
+        If matrice_ric(fine_dati_stringa + 1) = byte_LSB And matrice_ric(fine_dati_stringa + 2) = byte_MSB Then
             _IntErrorType = ""
         Else
             matrice_Rx = Nothing
@@ -646,9 +636,9 @@ ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles Me.DataReceived
     ''' Reads the string right to left, one power of 16 per char. Example: "1F" gives 15 + 1*16 =
     ''' 31.
     ''' </summary>
-    Private Function HexToDec(ByVal Stringa) As Double
+    Private Function HexToDec(ByVal Stringa As String) As Double
         Dim corsa As String
-        Dim corsa1 As Object
+        Dim corsa1 As Integer
         Dim valore_letto As Double = 0
         For corsa1 = 0 To Len(Stringa) - 1
             corsa = Mid(Stringa, Len(Stringa) - corsa1, 1)
