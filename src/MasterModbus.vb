@@ -72,10 +72,10 @@ Public Class MasterModbus
 
 #Region "Functions and Subroutines"
     Public Sub MDBSend()
-        Dim Registro As Byte
-        Dim Valore As Integer
+        Dim Funzione As Byte
+        Dim RegistroIniziale As Integer
         Dim NumRecByte As Integer
-        Dim app_flag As Boolean
+        Dim F_AvvioRX As Boolean
 
         ' Settings are copied into the _Int fields so that changing a property during the exchange
         ' does not affect it.
@@ -98,10 +98,10 @@ Public Class MasterModbus
                 GoTo FineProcesso
             Else
                 ' Valori variabili per il comando 3 o 4 (lettura)
-                Registro = _IntMatriceComando(1)
-                If Registro = 3 Or Registro = 4 Then
+                Funzione = _IntMatriceComando(1)
+                If Funzione = 3 Or Funzione = 4 Then
                     ' Start register of a 03/04 read, big-endian. Example: bytes 00 6B give 107.
-                    Valore = (_IntMatriceComando(2) * 256) + _IntMatriceComando(3)
+                    RegistroIniziale = (_IntMatriceComando(2) * 256) + _IntMatriceComando(3)
                 End If
             End If
 
@@ -140,7 +140,7 @@ Public Class MasterModbus
             tm.OffTimer()
 
             Dim endTime As DateTime = Now().AddMilliseconds(_IntMDBRxTimeout)
-            app_flag = False
+            F_AvvioRX = False
 
             ' Aspetta che la ricezione termini o sia passato il timeout
             While Not tm.ElapsedFlag And Now() < endTime
@@ -151,13 +151,13 @@ Public Class MasterModbus
                 ' Mono never raises DataReceived, so more buffered bytes than at the last look count as
                 ' an arrival here, through the handler that the event calls on Windows.
                 If BytesToRead > NumRecByte Then NumRecByte = BytesToRead : ME_DataReceived(Me, Nothing)
-                ' app_flag makes sure the StartRX event and the interval setup happen once per
+                ' F_AvvioRX makes sure the StartRX event and the interval setup happen once per
                 ' exchange.
-                If F_AvvenutaRX And app_flag = False Then
+                If F_AvvenutaRX And F_AvvioRX = False Then
                     RaiseEvent MDB_StartRX()
                     tm.IntervalValue = _IntMDBRxInterframeTime
                     tm.RestartTimer()
-                    app_flag = True
+                    F_AvvioRX = True
                 End If
             End While
 
@@ -196,12 +196,12 @@ Public Class MasterModbus
                 _MatriceRisposta = _IntMatriceRisposta
 
                 ' Conversione matrice se comando 03 o 04
-                If (Registro = 3 Or Registro = 4) And Not _IntMatriceRisposta Is Nothing Then
+                If (Funzione = 3 Or Funzione = 4) And Not _IntMatriceRisposta Is Nothing Then
                     ' Calcolo lunghezza array
                     ReDim _IntMatriceRegistri(_IntMatriceRisposta(2) / 2 - 1)
                     Dim j As Double
                     For j = 0 To (_IntMatriceRisposta(2) / 2) - 1
-                        _IntMatriceRegistri(j).Register = Valore + j
+                        _IntMatriceRegistri(j).Register = RegistroIniziale + j
                         _IntMatriceRegistri(j).Value = (_IntMatriceRisposta(j * 2 + 3) * 256) + _IntMatriceRisposta(j * 2 + 4)
                     Next
                     _MatriceRegistri = _IntMatriceRegistri
@@ -456,26 +456,26 @@ ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles Me.DataReceived
     ''' </summary>
     Private Function To_MDBTx_ASCII(ByVal matrice As Array) As Array
         Dim stringa As String = ":"
-        Dim contatore_cariche As Integer
-        Dim signedLRC As String = ""
+        Dim sommaByte As Integer
+        Dim coppiaHex As String = ""
         Dim indice As Integer
         Dim matrice_ric As Byte()
 
         ' Calcolo del LRC dei dati binari
-        contatore_cariche = 0
+        sommaByte = 0
         For indice = 0 To matrice.Length - 1
-            contatore_cariche = contatore_cariche + matrice(indice)
-            signedLRC = Hex(matrice(indice))
+            sommaByte = sommaByte + matrice(indice)
+            coppiaHex = Hex(matrice(indice))
             ' Pads single-digit values such as 0x0A to "0A" so every byte takes exactly two chars.
-            If Len(signedLRC) = 1 Then signedLRC = "0" & signedLRC
-            stringa += signedLRC
+            If Len(coppiaHex) = 1 Then coppiaHex = "0" & coppiaHex
+            stringa += coppiaHex
         Next indice
-        contatore_cariche = -contatore_cariche
-        signedLRC = Hex(contatore_cariche)
-        If Len(signedLRC) = 1 Then signedLRC = "0" & signedLRC
+        sommaByte = -sommaByte
+        coppiaHex = Hex(sommaByte)
+        If Len(coppiaHex) = 1 Then coppiaHex = "0" & coppiaHex
         ' Hex of a negative Integer gives eight digits; only the last two form the LRC.
-        signedLRC = Right(signedLRC, 2)
-        stringa = stringa & signedLRC & vbCrLf
+        coppiaHex = Right(coppiaHex, 2)
+        stringa = stringa & coppiaHex & vbCrLf
 
         ReDim matrice_ric(0 To Len(stringa) - 1)
         For indice = 0 To Len(stringa) - 1
@@ -490,8 +490,8 @@ ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles Me.DataReceived
     ''' message there, which MDBSend checks.
     ''' </summary>
     Private Function To_MDBRx_ASCII_Bin(ByVal matrice_ric As Array) As Array
-        Dim corsa1 As String
-        Dim corsa3 As Byte
+        Dim coppiaHex As String
+        Dim valoreByte As Byte
         Dim intCTR As Integer
         Dim contatore As Integer
         Dim indice As Integer
@@ -524,21 +524,21 @@ ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles Me.DataReceived
         End If
 
         ReDim matrice_Rx(0 To (((intCTR - indice) \ 2) - 1))
-        corsa1 = ""
+        coppiaHex = ""
         stringLRC = ""
         contLRC = 0
         contatore = 0
         ' Only the pairs before the LRC pair are decoded and summed. The LRC is then checked
         ' against the last two chars as text.
-        For corsa2 = indice To intCTR - 2 Step 2
-            corsa1 = Chr(CInt(matrice_ric(corsa2))) + Chr(CInt(matrice_ric(corsa2 + 1)))
+        For posizione = indice To intCTR - 2 Step 2
+            coppiaHex = Chr(CInt(matrice_ric(posizione))) + Chr(CInt(matrice_ric(posizione + 1)))
             ' HexToDec gives -1 for a char other than 0-9 or uppercase A-F. Storing -1 in a Byte
             ' throws, and that ends in the Catch of MDBSend.
-            corsa3 = HexToDec(corsa1)
-            matrice_Rx(contatore) = corsa3
-            contLRC = contLRC + corsa3
+            valoreByte = HexToDec(coppiaHex)
+            matrice_Rx(contatore) = valoreByte
+            contLRC = contLRC + valoreByte
             contatore += 1
-        Next corsa2
+        Next posizione
 
         ' Test sull'utilizzo di modbus error (se byte1 > 128)
         If matrice_Rx(1) > 128 Then
@@ -560,8 +560,8 @@ ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles Me.DataReceived
 
         contLRC = -contLRC
         stringLRC = Right(Hex(contLRC), 2)
-        corsa1 = Chr(CInt(matrice_ric(intCTR - 1))) + Chr(CInt(matrice_ric(intCTR)))
-        If corsa1 <> stringLRC Then
+        coppiaHex = Chr(CInt(matrice_ric(intCTR - 1))) + Chr(CInt(matrice_ric(intCTR)))
+        If coppiaHex <> stringLRC Then
             matrice_Rx = Nothing
             _IntErrorType = "MDB Receive (ASCII Mode): Wrong LRC"
         Else
@@ -637,23 +637,23 @@ ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles Me.DataReceived
     ''' 31.
     ''' </summary>
     Private Function HexToDec(ByVal Stringa As String) As Double
-        Dim corsa As String
-        Dim corsa1 As Integer
+        Dim cifra As String
+        Dim posizione As Integer
         Dim valore_letto As Double = 0
-        For corsa1 = 0 To Len(Stringa) - 1
-            corsa = Mid(Stringa, Len(Stringa) - corsa1, 1)
-            If (Asc(corsa) < 48 Or Asc(corsa) > 70) Then
+        For posizione = 0 To Len(Stringa) - 1
+            cifra = Mid(Stringa, Len(Stringa) - posizione, 1)
+            If (Asc(cifra) < 48 Or Asc(cifra) > 70) Then
                 valore_letto = -1
                 Exit For
-            ElseIf (Asc(corsa) < 65 And Asc(corsa) > 57) Then
+            ElseIf (Asc(cifra) < 65 And Asc(cifra) > 57) Then
                 valore_letto = -1
                 Exit For
-            ElseIf (Asc(corsa) > 64) Then
-                valore_letto += (Asc(corsa) - 55) * 16 ^ corsa1
+            ElseIf (Asc(cifra) > 64) Then
+                valore_letto += (Asc(cifra) - 55) * 16 ^ posizione
             Else
-                valore_letto += (Asc(corsa) - 48) * 16 ^ corsa1
+                valore_letto += (Asc(cifra) - 48) * 16 ^ posizione
             End If
-        Next corsa1
+        Next posizione
         Return valore_letto
     End Function
 
