@@ -20,7 +20,7 @@ Public Class MasterModbus
         Public Property Register As Integer
         Public Property Value As Integer
     End Structure
-    Private tm As New MyTimer1
+    Private tm As New InterframeTimer
 
     ' Elementi "Browsable"
     Private _Busy As Boolean = False

@@ -2,8 +2,8 @@
 Public Class MasterModbusTests
 
     <Test>
-    Public Sub MyTimer1_FlagIsSetOnceTheIntervalPassesAndClearedByRestartAndOff()
-        Dim timer As New MyTimer1
+    Public Sub InterframeTimer_FlagIsSetOnceTheIntervalPassesAndClearedByRestartAndOff()
+        Dim timer As New InterframeTimer
         timer.IntervalValue = 100
         Assert.IsFalse(timer.ElapsedFlag)
         timer.RestartTimer()

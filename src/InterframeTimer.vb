@@ -3,7 +3,7 @@
 ''' passed since the last RestartTimer. It only reads a clock, so it needs no message loop and can
 ''' be restarted from the serial port's event thread.
 ''' </summary>
-Public Class MyTimer1
+Public Class InterframeTimer
     Private ReadOnly _Clock As New Stopwatch
 
     ' Not 0 before MDBSend sets it, or a restart from ME_DataReceived would end reception at once.
