@@ -117,16 +117,13 @@ Module Modulo_Comune
                 'Verifico se il file é tra le "tabelle registri":
                 If UCase(nomefile).StartsWith("MAP_TABLE_") And UCase(currentFile).Contains(".TXT") Then
                     'Deteziono le tabelle registri:
-                    fileuscita = ""
                     ' ASCII decoding turns every byte above 127 into '?', so non-ASCII text in
                     ' descriptions or units does not survive.
                     fileuscita = My.Computer.FileSystem.ReadAllText(currentFile, System.Text.Encoding.ASCII)
                     ' Grows the array so index NumTabelleReg exists. After the increment the array
                     ' length equals NumTabelleReg, which the Count checks below rely on.
                     ReDim Preserve TabellaRegistri(NumTabelleReg)
-                    With TabellaRegistri(NumTabelleReg)
-                        TabellaRegistri(NumTabelleReg) = BuildRegisters(fileuscita, NumTabelleReg)
-                    End With
+                    TabellaRegistri(NumTabelleReg) = BuildRegisters(fileuscita, NumTabelleReg)
                     'Verifico se il file contiene errori di codifica (definizione registri):
                     If TabellaRegistri(NumTabelleReg).ProgNoprogNoread = Nothing Then
                         Output = False
@@ -174,7 +171,7 @@ Module Modulo_Comune
     End Function
 
     Function BuildRegisters(ByVal FileIngresso As String, ByVal NumeroTabella As Integer) As TabellaRegMDB
-        Dim Readline() As String
+        Dim Righe() As String
         Dim segmento() As String
         Dim controllodati_file As Boolean
         Dim ii As Integer
@@ -184,10 +181,10 @@ Module Modulo_Comune
 
         TabellaTemp.NumeroTabella = NumeroTabella
         'Separo i vari comandi:
-        Readline = Split(FileIngresso, vbCrLf)
+        Righe = Split(FileIngresso, vbCrLf)
 
         'Estrazione primal informazioni dal nome del progetto:
-        segmento = Split(Readline(0), SeparatoreFileinput) 'Viene ricavato il contenuto della linea 1.
+        segmento = Split(Righe(0), SeparatoreFileinput) 'Viene ricavato il contenuto della linea 1.
         'Controllo che la prima riga abbia 9 campi (8 le virgole):
         If Not segmento.Count = 9 Then
             MsgBox("FILE ERROR: line 0, different fields number.", MsgBoxStyle.Critical)
@@ -216,12 +213,12 @@ Module Modulo_Comune
 
             ncontatore = 0
             'Inizio elaborazione registri riga per riga:
-            For ii = 1 To (Readline.Count - 1)
+            For ii = 1 To (Righe.Count - 1)
                 ' Only truly empty lines are skipped; a line of spaces splits into one field and
                 ' is rejected.
-                If Not String.IsNullOrEmpty(Readline(ii)) Then
+                If Not String.IsNullOrEmpty(Righe(ii)) Then
                     'Aprendo lo spazio per ogni riga controllo che ci siano esattamente 9 campi:
-                    segmento = Split(Readline(ii), SeparatoreFileinput)
+                    segmento = Split(Righe(ii), SeparatoreFileinput)
                     If Not segmento.Count = 9 Then
                         MsgBox("FILE ERROR: line " & ii & ", different fields number.", MsgBoxStyle.Critical)
                         Exit Function
@@ -393,7 +390,6 @@ Module Modulo_Comune
     ''' byte gives "00000101". Wider values are not cut, and 0 with 0 bytes gives "".
     ''' </summary>
     Public Function DecToBinString(ByVal SignedValue As Int64, ByVal MinBytesLenght As Byte) As String
-        Dim Output As String = ""
         Dim BinaryValue As String = ""
 
         'Conversione Signed to Unsigned decimal (c2 code):
@@ -415,9 +411,7 @@ Module Modulo_Comune
             BinaryValue = "0" & BinaryValue
         End While
 
-        Output = BinaryValue
-
-        DecToBinString = Output
+        DecToBinString = BinaryValue
     End Function
 
 
